@@ -46,8 +46,6 @@ Public Class Service1
     End Sub
 
     Public Sub CargarConfiguracion()
-        Segundos = modGlobal.leerXml(AppDomain.CurrentDomain.BaseDirectory() & "Config.xml", "/Configuracion/Segundos")
-
         ListaRutas = New List(Of Archivos)
         Dim archivo As Archivos
 
@@ -72,6 +70,7 @@ Public Class Service1
 
 
         Try
+            Segundos = modGlobal.leerXml(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory(), "Config.xml"), "/Configuracion/Segundos")
             DetectaServicio()
 
 
