@@ -24,18 +24,16 @@ Module Program
     End Sub
 
     Private Function Responder(ByVal Metodo As String, ByVal P As Xml.XmlElement) As String
-        Dim Resultado = ""
+        Dim Resultado As String = Nothing
         Select Case Metodo
             Case "ObtenerRutasActualizaciones"
-                For Each ruta As Xml.XmlElement In Datos.SelectNodes("/Datos/Ruta")
-                    Resultado &= "<Archivos>" & Campos(ruta, "Ruta", "Internet") & "</Archivos>"
-                Next
+                Resultado = String.Concat(From ruta As Xml.XmlElement In Datos.SelectNodes("/Datos/Ruta")
+                                          Select "<Archivos>" & Campos(ruta, "Ruta", "Internet") & "</Archivos>")
             Case "ObtenerActualizacionesV2"
-                For Each actualizacion As Xml.XmlElement In Datos.SelectNodes("/Datos/Actualizacion")
-                    Dim maquina = Estado(actualizacion, Valor(P, "Maquina"))
-                    Resultado &= "<Actualizacion>" & Campos(actualizacion, "Nombre", "RutaLocal", "MD5", "Tipo", "Critico") & Campos(maquina, "Descargado", "Instalado") &
-                        "<Errores>" & LCase(maquina.GetAttribute("Error") <> "") & "</Errores></Actualizacion>"
-                Next
+                Resultado = String.Concat(From actualizacion As Xml.XmlElement In Datos.SelectNodes("/Datos/Actualizacion")
+                                          Let maquina = Estado(actualizacion, Valor(P, "Maquina"))
+                                          Select "<Actualizacion>" & Campos(actualizacion, "Nombre", "RutaLocal", "MD5", "Tipo", "Critico") &
+                                              Campos(maquina, "Descargado", "Instalado") & "<Errores>" & LCase(maquina.GetAttribute("Error") <> "") & "</Errores></Actualizacion>")
             Case "ValidaProcesado"
                 Resultado = Estado(P).GetAttribute("Instalado")
             Case "MarcarProcesando", "MarcarDescargado", "MarcarInstalado"
@@ -45,8 +43,9 @@ Module Program
             Case "MarcarError"
                 Estado(P).SetAttribute("Error", Valor(P, "Mensaje"))
         End Select
-        If Metodo.StartsWith("Marcar") OrElse Metodo = "QuitarProcesando" Then Datos.Save(Archivo)
-        Return If(Resultado = "", "", "<" & Metodo & "Result>" & Resultado & "</" & Metodo & "Result>")
+        If Resultado IsNot Nothing Then Return "<" & Metodo & "Result>" & Resultado & "</" & Metodo & "Result>"
+        Datos.Save(Archivo)
+        Return ""
     End Function
 
     Private Function Valor(ByVal P As Xml.XmlElement, ByVal Nombre As String) As String
