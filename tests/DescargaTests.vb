@@ -3,8 +3,11 @@ Imports LANBETO.Service.Update.ServicioWeb
 Imports Xunit
 
 Public Class DescargaTests
+    Implements IDisposable
+
     Private ReadOnly Carpeta As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
     Private ReadOnly Nombre As String = IO.Path.GetRandomFileName()
+    Private ReadOnly Instalado As String = IO.Path.Combine(Carpeta, "instalado", Nombre)
     Private ReadOnly Eventos As New List(Of String)
 
     ' A folder route; Contenido, when given, is written there as the update
@@ -23,12 +26,6 @@ Public Class DescargaTests
         AddHandler descarga.MarcoError, Sub(s, err) Eventos.Add("MarcoError")
         descarga.Iniciar()
     End Sub
-
-    Private ReadOnly Property Instalado As String
-        Get
-            Return IO.Path.Combine(Carpeta, "instalado", Nombre)
-        End Get
-    End Property
 
     <Fact>
     Public Sub RutaSinElArchivoSePasaPorAltoYSeInstalaDeLaSiguiente()
@@ -57,5 +54,9 @@ Public Class DescargaTests
         Iniciar("4D186321C1A7F0F354B297E8914AB240", Ruta(IO.Path.Combine(Carpeta, "vacia")))
         Assert.Equal({"Procesando", "MarcoError"}, Eventos)
         Assert.False(IO.File.Exists(Instalado))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.Directory.Delete(Carpeta, True)
     End Sub
 End Class

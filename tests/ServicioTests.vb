@@ -7,7 +7,7 @@ Public Class ServicioTests
     Private ReadOnly Carpeta As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
     Private ReadOnly Programa As String = IO.Path.Combine(Carpeta, "servicio")
     Private ReadOnly Datos As String = IO.Path.Combine(Carpeta, "datos.xml")
-    Private ReadOnly Recibido As New Text.StringBuilder
+    Private ReadOnly Recibido As New Concurrent.ConcurrentQueue(Of String)
     Private ReadOnly Escucha As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 9005)
     Private Servicio, WebService As Process
 
@@ -23,10 +23,7 @@ Public Class ServicioTests
         Task.Run(Sub()
                      Do
                          Using cliente = Escucha.AcceptTcpClient(), lector As New IO.StreamReader(cliente.GetStream())
-                             Dim texto = lector.ReadToEnd()
-                             SyncLock Recibido
-                                 Recibido.AppendLine(texto)
-                             End SyncLock
+                             Recibido.Enqueue(lector.ReadToEnd())
                          End Using
                      Loop
                  End Sub)
@@ -71,7 +68,7 @@ Public Class ServicioTests
         Preparar(60, "bueno.txt:4d186321c1a7f0f354b297e8914ab240", "malo.txt:00000000000000000000000000000000")
         IniciarWebService()
         IniciarServicio()
-        Esperar(Function() Recibido.ToString().Contains("Se ha Actualizado el Sistema"))
+        Esperar(Function() String.Concat(Recibido).Contains("Se ha Actualizado el Sistema"))
         Detener()
 
         Assert.Equal("hola", IO.File.ReadAllText(IO.Path.Combine(Carpeta, "destino", "bueno.txt")))
@@ -79,7 +76,7 @@ Public Class ServicioTests
         Dim estados = XDocument.Load(Datos).Descendants("Maquina").ToList()
         Assert.Equal({"true", "true", ""}, {estados(0).@Descargado, estados(0).@Instalado, estados(0).@Error})
         Assert.Equal({"false", "false", "El MD5 de malo.txt no coincide"}, {estados(1).@Procesando, estados(1).@Instalado, estados(1).@Error})
-        Assert.Contains("Se instalaran actualizaciones", Recibido.ToString())
+        Assert.Contains("Se instalaran actualizaciones", String.Concat(Recibido))
         Assert.Contains("Actualizacion Correcta: bueno.txt", Logs())
         Assert.Contains("Error #600:El MD5 de malo.txt no coincide", Logs())
         Assert.Contains("Servicio Detenido", Logs())
