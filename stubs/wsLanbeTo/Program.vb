@@ -16,14 +16,15 @@ Module Program
             Dim llamada = CType(peticion.DocumentElement("Body", "http://schemas.xmlsoap.org/soap/envelope/").FirstChild, Xml.XmlElement)
             Datos.Load(Archivo)
             Dim respuesta = Text.Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body><" &
-                llamada.LocalName & "Response xmlns=""http://tempuri.org/"">" & Responder(llamada.LocalName, llamada) & "</" & llamada.LocalName & "Response></soap:Body></soap:Envelope>")
+                llamada.LocalName & "Response xmlns=""http://tempuri.org/"">" & Responder(llamada) & "</" & llamada.LocalName & "Response></soap:Body></soap:Envelope>")
             contexto.Response.ContentType = "text/xml; charset=utf-8"
             contexto.Response.OutputStream.Write(respuesta, 0, respuesta.Length)
             contexto.Response.Close()
         Loop
     End Sub
 
-    Private Function Responder(ByVal Metodo As String, ByVal P As Xml.XmlElement) As String
+    Private Function Responder(ByVal P As Xml.XmlElement) As String
+        Dim Metodo = P.LocalName
         Dim Resultado As String = Nothing
         Select Case Metodo
             Case "ObtenerRutasActualizaciones"
