@@ -121,6 +121,7 @@ Public Class Service1
     ''' Evento que se ejecuta cuando se detiene el servicio
     ''' </summary>
     Protected Overrides Sub OnStop()
+        oTimer.Dispose()
         FLogs.Escribe("Servicio Detenido")
     End Sub
 
